@@ -1,0 +1,8 @@
+Namespace RGPD
+
+Public Enum RGPD_TipoConsulta
+  ConsultaAoTitular
+  ConsultaDoUtilizador
+End Enum
+
+End Namespace
