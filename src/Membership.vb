@@ -71,6 +71,10 @@ Partial Public Class Membership
     End Try
   End Function
 
+  ''' <summary>
+  ''' apaga o user da base de dados
+  ''' </summary>
+  ''' <param name="deleteAllRelatedData">não é usado</param>
   Public Overrides Function DeleteUser(ByVal username As String, ByVal deleteAllRelatedData As Boolean) As Boolean
     Try
       Q.DeleteUser(username)
@@ -81,6 +85,9 @@ Partial Public Class Membership
     End Try
   End Function
 
+  ''' <summary>
+  ''' não é usado
+  ''' </summary>
   Public Overrides ReadOnly Property EnablePasswordReset As Boolean
     Get
       Return False
@@ -207,6 +214,8 @@ Partial Public Class Membership
       Return False
     End Get
   End Property
+
+  Private Q As MembershipQuerier
 
   Public Overrides Function ResetPassword(ByVal username As String, ByVal answer As String) As String
     Return ""
