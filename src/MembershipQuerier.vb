@@ -311,7 +311,7 @@ where EscolaSede = @p0"
     ''' </summary>
     Private Shared Function HidrateUser(id As Integer, login As String, email As String,
                                         lastPasswordChange As Date) As MembershipUser
-        Return New MembershipUser(Membership.Provider.Name, login, id, email,
+        Return New MembershipUser(System.Web.Security.Membership.Provider.Name, login, id, email,
                                   "", "", True, False, Now, Now, Now, lastPasswordChange, Now)
     End Function
 

@@ -1,4 +1,3 @@
-Imports MembershipRolesProfiles.Querier
 Imports System.Data.SqlClient
 
 Public Class UtilizadorHistorico
@@ -28,7 +27,7 @@ Public Class UtilizadorHistorico
 
         Inicializado = False
         If (Not String.IsNullOrEmpty(cnn)) AndAlso (Not String.IsNullOrEmpty(ApplicationName)) Then
-            Q = New UtilizadorHistoricoQuerier(DataAccess.DataAccessBase.GetInstance(cnn), ApplicationName)
+            Q = New UtilizadorHistoricoQuerier(DataAccessBase.GetInstance(cnn), ApplicationName)
             Inicializado = Q.TableExist
         End If
 
@@ -63,7 +62,7 @@ End Class
 Friend Class UtilizadorHistoricoQuerier
     Inherits QuerierBase
 
-    Public Sub New(ByVal dataAccess As DataAccess.IDataAccess, ByVal application As String)
+    Public Sub New(ByVal dataAccess As IDataAccess, ByVal application As String)
         MyBase.New(dataAccess, application, 0)
     End Sub
 
