@@ -1,5 +1,4 @@
 Imports MembershipRolesProfiles.RGPD
-Imports Xunit
 
 Public Class RgpdTests
 
