@@ -1,2 +1,2 @@
--- The test application's row (the providers' applicationName in tests/App.config).
+-- The test application's row (the providers' applicationName in tests/Web.config).
 insert into Aplicacao (Nome) values ('Testes');
