@@ -206,7 +206,7 @@ where Email like (@p0) and EscolaSede = @p1"
             ' Prefix match: "ana" becomes "ana%". Wildcards inside email keep their LIKE meaning.
             cmd.Parameters.Add(New SqlParameter("@p0", SqlDbType.VarChar)).Value = email + "%"
             cmd.Parameters.Add(New SqlParameter("@p1", SqlDbType.Int)).Value = schoolID
-            Return GetUsersFromDataTable(db.GetDataTable(cmd), pageIndex, pageSize)
+            Return GetUsersFromDataTable(db.GetDataTable(cmd), pageIndex, pageSize, totalRecords)
         End Using
     End Function
 
@@ -220,7 +220,7 @@ where Login like (@p0) and EscolaSede = @p1"
             ' Prefix match on Login, as FindUsersByEmail does for Email.
             cmd.Parameters.Add(New SqlParameter("@p0", SqlDbType.VarChar)).Value = username + "%"
             cmd.Parameters.Add(New SqlParameter("@p1", SqlDbType.Int)).Value = schoolID
-            Return GetUsersFromDataTable(db.GetDataTable(cmd), pageIndex, pageSize)
+            Return GetUsersFromDataTable(db.GetDataTable(cmd), pageIndex, pageSize, totalRecords)
         End Using
     End Function
 
@@ -232,7 +232,7 @@ from Utilizador
 where EscolaSede = @p0"
         Using cmd As New SqlCommand(sql)
             cmd.Parameters.Add(New SqlParameter("@p0", SqlDbType.Int)).Value = schoolID
-            Return GetUsersFromDataTable(db.GetDataTable(cmd), pageIndex, pageSize)
+            Return GetUsersFromDataTable(db.GetDataTable(cmd), pageIndex, pageSize, totalRecords)
         End Using
     End Function
 
@@ -240,8 +240,9 @@ where EscolaSede = @p0"
     ''' Pages in memory over the full result set. With pageIndex 2 and pageSize 10 it takes rows 20
     ''' to 29. With 25 rows it takes 20 to 24, and with 15 rows it returns an empty collection.
     ''' </summary>
-    Private Function GetUsersFromDataTable(dt As DataTable, pageIndex As Integer, pageSize As Integer) As MembershipUserCollection
+    Private Function GetUsersFromDataTable(dt As DataTable, pageIndex As Integer, pageSize As Integer, ByRef totalRecords As Integer) As MembershipUserCollection
         Dim users As New MembershipUserCollection()
+        totalRecords = dt.Rows.Count
         Dim addedLoginNames As New List(Of String)
 
         Dim firstRec As Integer = pageIndex * pageSize
