@@ -68,14 +68,9 @@ Friend Class UtilizadorHistoricoQuerier
 
     Friend Function TableExist() As Boolean
         Dim cmdText As String = "
-IF NOT EXISTS (
     SELECT 1
     FROM INFORMATION_SCHEMA.TABLES
-    WHERE TABLE_NAME = 'table_name'
-        AND TABLE_SCHEMA = 'schema')
-BEGIN 
-    Print 1
-END"
+    WHERE TABLE_NAME = 'HistoricoUtilizador'"
 
         Dim cmd As New SqlCommand(cmdText)
         Dim tbl As DataTable = db.GetDataTable(cmd)
