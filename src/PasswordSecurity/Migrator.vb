@@ -50,7 +50,8 @@ Friend Class Migrator
     End Function
 
     Private Shared Function GetSecretKey() As Rfc2898DeriveBytes
-        Dim password = "YOUR_ENCRYPTION_PASSWORD"
+        ' The encryption password is the appSetting EncryptionPassword of the application's configuration.
+        Dim password = System.Configuration.ConfigurationManager.AppSettings("EncryptionPassword")
         Return New Rfc2898DeriveBytes(password, Encoding.ASCII.GetBytes(password.GetHashCode.ToString))
     End Function
 End Class
