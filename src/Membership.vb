@@ -231,6 +231,7 @@ Partial Public Class Membership
       Q.UpdateUser(user)
     Catch ex As Exception
       Tools.WriteToApplicationLog(ex)
+      Throw
     End Try
   End Sub
 

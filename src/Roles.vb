@@ -77,6 +77,7 @@ Public Class Roles
 
     Catch ex As Exception
       Tools.WriteToApplicationLog(ex)
+      Throw
     End Try
   End Sub
 
@@ -85,6 +86,7 @@ Public Class Roles
       Q.CreateRole(roleName)
     Catch ex As Exception
       Tools.WriteToApplicationLog(ex)
+      Throw
     End Try
 
   End Sub
@@ -123,6 +125,7 @@ Public Class Roles
 
     Catch ex As Exception
       Tools.WriteToApplicationLog(ex)
+      Throw
     End Try
   End Sub
 

@@ -89,6 +89,8 @@ Public Class MembershipTests
         user.Email = "novo@escola.pt"
         System.Web.Security.Membership.UpdateUser(user)
         Assert.Equal("novo@escola.pt", System.Web.Security.Membership.GetUser("atualizar").Email)
+        user.Email = "perdido@escola.pt"
+        WithoutTable("Utilizador", Sub() Assert.Throws(Of Data.SqlClient.SqlException)(Sub() System.Web.Security.Membership.UpdateUser(user)))
     End Sub
 
     <Fact>

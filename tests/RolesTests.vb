@@ -24,6 +24,8 @@ Public Class RolesTests
         Assert.True(System.Web.Security.Roles.IsUserInRole("juntar", "Juntos"))
         Assert.False(System.Web.Security.Roles.IsUserInRole("desconhecido", "Juntos"))
         Assert.False(System.Web.Security.Roles.IsUserInRole("juntar", "Desconhecido"))
+        System.Web.Security.Roles.CreateRole("JuntosSemTabela")
+        WithoutTable("UtilizadorNoPerfil", Sub() Assert.Throws(Of Data.SqlClient.SqlException)(Sub() System.Web.Security.Roles.AddUsersToRoles({"juntar"}, {"JuntosSemTabela"})))
     End Sub
 
     <Fact>
@@ -33,6 +35,7 @@ Public Class RolesTests
         System.Web.Security.Roles.AddUsersToRoles({"sair", "ficar"}, {"Saida"})
         System.Web.Security.Roles.RemoveUsersFromRoles({"sair"}, {"Saida"})
         Assert.Equal({"ficar"}, System.Web.Security.Roles.GetUsersInRole("Saida"))
+        WithoutTable("UtilizadorNoPerfil", Sub() Assert.Throws(Of Data.SqlClient.SqlException)(Sub() System.Web.Security.Roles.RemoveUsersFromRoles({"ficar"}, {"Saida"})))
     End Sub
 
     <Fact>

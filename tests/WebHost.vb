@@ -16,3 +16,33 @@ End Class
 Public Class WebApplicationCollection
     Implements ICollectionFixture(Of WebHost)
 End Class
+
+''' <summary>
+''' Statements that the tests run on the stand-in's database beside the providers.
+''' </summary>
+Public Module TestDatabase
+
+    Public Sub Execute(sql As String, ParamArray values As Object())
+        Using cnn As New Data.SqlClient.SqlConnection(Configuration.ConfigurationManager.AppSettings("MembershipRolesProfiles")), cmd As New Data.SqlClient.SqlCommand(sql, cnn)
+            For i = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            cnn.Open()
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Runs action while the table is renamed (SQLite's form, which the stand-in passes on), so
+    ''' that the providers' statements on it fail as on a database error.
+    ''' </summary>
+    Public Sub WithoutTable(table As String, action As Action)
+        Execute("alter table " & table & " rename to " & table & "Ausente")
+        Try
+            action()
+        Finally
+            Execute("alter table " & table & "Ausente rename to " & table)
+        End Try
+    End Sub
+
+End Module
