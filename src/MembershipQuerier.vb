@@ -38,11 +38,13 @@ where Login = @p1 and EscolaSede = @p2"
 
 
     ''' <summary>
-    ''' When the old password does not verify, nothing changes and the caller gets no signal.
+    ''' Throws ArgumentException when the old password does not verify; nothing changes then.
     ''' </summary>
     Public Sub ChangePassword(user As String, oldPassword As String, newPassword As String) Implements IMembershipQuerier.ChangePassword
         If UserIsValid(user, oldPassword) Then
             ForceChangePassword(user, newPassword)
+        Else
+            Throw New ArgumentException("The old password of '" & user & "' is wrong.", "oldPassword")
         End If
     End Sub
 

@@ -25,7 +25,7 @@ Public Class MembershipTests
     <Fact>
     Public Sub ChangePasswordNeedsTheOldPassword()
         Dim user = System.Web.Security.Membership.CreateUser("mudar", "Segredo#1", "m@escola.pt")
-        user.ChangePassword("Errado#1", "Nova#1234")
+        Assert.False(user.ChangePassword("Errado#1", "Nova#1234"))
         Assert.True(System.Web.Security.Membership.ValidateUser("mudar", "Segredo#1"))
         Assert.True(user.ChangePassword("Segredo#1", "Nova#1234"))
         Assert.True(System.Web.Security.Membership.ValidateUser("mudar", "Nova#1234"))
