@@ -135,6 +135,8 @@ where Login = @p0 and EscolaSede = @p1"
             cmd.Parameters.Add(New SqlParameter("@p0", SqlDbType.VarChar)).Value = login
             cmd.Parameters.Add(New SqlParameter("@p1", SqlDbType.Int)).Value = schoolID
             Dim dt As DataTable = db.GetDataTable(cmd)
+            ' The login may exist only in another school.
+            If dt.Rows.Count = 0 Then Return Nothing
             Dim id As Integer = db.Pull(Of Integer)(dt, "PK_Utilizador")
             Dim email As String = db.Pull(dt, "Email")
             Dim passwordLastChanged As Date = db.Pull(Of Date)(dt, "D")

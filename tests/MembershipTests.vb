@@ -42,6 +42,10 @@ Public Class MembershipTests
         Assert.Equal("procurar", byKey.UserName)
         Assert.Equal("p@escola.pt", byKey.Email)
         Assert.Null(System.Web.Security.Membership.GetUser("ninguem"))
+        Execute("insert into Utilizador (Login, EscolaSede) values (@p0, @p1)", "deoutraescola", 2)
+        Dim before = LogEntries()
+        Assert.Null(System.Web.Security.Membership.GetUser("deoutraescola"))
+        Assert.Equal(before, LogEntries())
     End Sub
 
     <Fact>
