@@ -24,8 +24,7 @@ Public Class RolesTests
         Assert.True(System.Web.Security.Roles.IsUserInRole("juntar", "Juntos"))
         Assert.False(System.Web.Security.Roles.IsUserInRole("desconhecido", "Juntos"))
         Assert.False(System.Web.Security.Roles.IsUserInRole("juntar", "Desconhecido"))
-        System.Web.Security.Roles.CreateRole("JuntosSemTabela")
-        WithoutTable("UtilizadorNoPerfil", Sub() Assert.Throws(Of Data.SqlClient.SqlException)(Sub() System.Web.Security.Roles.AddUsersToRoles({"juntar"}, {"JuntosSemTabela"})))
+        WithoutTable("UtilizadorNoPerfil", Sub() Assert.Throws(Of Data.SqlClient.SqlException)(Sub() System.Web.Security.Roles.AddUsersToRoles({"juntar"}, {"Juntos"})))
     End Sub
 
     <Fact>

@@ -1,14 +1,7 @@
-Imports System.Configuration
 Imports System.Data.SqlClient
 
 <Collection("Web application")>
 Public Class UtilizadorHistoricoTests
-
-    Private Shared ReadOnly Property Connection As String
-        Get
-            Return ConfigurationManager.AppSettings("MembershipRolesProfiles")
-        End Get
-    End Property
 
     Private Shared Function Rows(fkUtilizador As Integer) As List(Of String)
         Using cnn As New SqlConnection(Connection), cmd As New SqlCommand("select TipoHistorico, Propriedade, Oldvalue, NewValue, FKUser, IPUser from HistoricoUtilizador where FK_Utilizador = @p0 order by PK_HistoricoUtilizador", cnn)

@@ -22,8 +22,14 @@ End Class
 ''' </summary>
 Public Module TestDatabase
 
+    Public ReadOnly Property Connection As String
+        Get
+            Return Configuration.ConfigurationManager.AppSettings("MembershipRolesProfiles")
+        End Get
+    End Property
+
     Public Sub Execute(sql As String, ParamArray values As Object())
-        Using cnn As New Data.SqlClient.SqlConnection(Configuration.ConfigurationManager.AppSettings("MembershipRolesProfiles")), cmd As New Data.SqlClient.SqlCommand(sql, cnn)
+        Using cnn As New Data.SqlClient.SqlConnection(Connection), cmd As New Data.SqlClient.SqlCommand(sql, cnn)
             For i = 0 To values.Length - 1
                 cmd.Parameters.AddWithValue("@p" & i, values(i))
             Next
