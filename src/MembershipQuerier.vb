@@ -107,7 +107,7 @@ where PK_Utilizador = @p0"
             Dim email As String = db.Pull(dt, "Email")
             Dim passwordLastChanged As Date = db.Pull(Of Date)(dt, "D")
 
-            user = HidrateUser(id, login, email, passwordLastChanged)
+            user = HydrateUser(id, login, email, passwordLastChanged)
         End Using
         Return user
     End Function
@@ -141,7 +141,7 @@ where Login = @p0 and EscolaSede = @p1"
             Dim email As String = db.Pull(dt, "Email")
             Dim passwordLastChanged As Date = db.Pull(Of Date)(dt, "D")
 
-            user = HidrateUser(id, login, email, passwordLastChanged)
+            user = HydrateUser(id, login, email, passwordLastChanged)
         End Using
         Return user
     End Function
@@ -172,7 +172,7 @@ select SCOPE_IDENTITY() as NewId;"
 
             ' The password-change date uses the application clock (Now), while the stored column
             ' uses the server's getdate().
-            user = HidrateUser(id, login, email, Now)
+            user = HydrateUser(id, login, email, Now)
         End Using
         Return user
     End Function
@@ -272,14 +272,14 @@ where EscolaSede = @p0"
                 addedLoginNames.Add(login)
             End If
 
-            Dim user As MembershipUser = HidrateUser(id, login, email, passwordLastChanged)
+            Dim user As MembershipUser = HydrateUser(id, login, email, passwordLastChanged)
             users.Add(user)
         Next
         Return users
     End Function
 
     ''' <summary>
-    ''' Writes only Email. ProviderUserKey must hold the integer PK_Utilizador, as HidrateUser sets
+    ''' Writes only Email. ProviderUserKey must hold the integer PK_Utilizador, as HydrateUser sets
     ''' it. The update is not limited to the school.
     ''' </summary>
     Public Sub UpdateUser(user As System.Web.Security.MembershipUser) Implements IMembershipQuerier.UpdateUser
@@ -314,7 +314,7 @@ where EscolaSede = @p0"
     ''' approved and not locked out. Creation, last login, last activity and lockout dates are all
     ''' Now; only the password-change date comes from the data.
     ''' </summary>
-    Private Shared Function HidrateUser(id As Integer, login As String, email As String,
+    Private Shared Function HydrateUser(id As Integer, login As String, email As String,
                                         lastPasswordChange As Date) As MembershipUser
         Return New MembershipUser(System.Web.Security.Membership.Provider.Name, login, id, email,
                                   "", "", True, False, Now, Now, Now, lastPasswordChange, Now)
