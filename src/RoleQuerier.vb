@@ -114,11 +114,11 @@ Friend Class RoleQuerier
     ''' calls from inserting a second link row.
     ''' </summary>
     Public Sub AddUserToRole(userId As Integer, roleId As Integer)
-        Dim ds As String = "select PK_UtilizadorNoPerfil from UtilizadorNoPerfil where FK_Utilizador = @p0 and FK_PerfilDaAplicacao = @p1"
-        Using sqlCmd As New SqlCommand(ds)
-            sqlCmd.Parameters.Add(New SqlParameter("@p0", SqlDbType.Int)).Value = userId
-            sqlCmd.Parameters.Add(New SqlParameter("@p1", SqlDbType.Int)).Value = roleId
-            Dim dt As DataTable = db.GetDataTable(sqlCmd)
+        Dim lookup As String = "select PK_UtilizadorNoPerfil from UtilizadorNoPerfil where FK_Utilizador = @p0 and FK_PerfilDaAplicacao = @p1"
+        Using lookupCmd As New SqlCommand(lookup)
+            lookupCmd.Parameters.Add(New SqlParameter("@p0", SqlDbType.Int)).Value = userId
+            lookupCmd.Parameters.Add(New SqlParameter("@p1", SqlDbType.Int)).Value = roleId
+            Dim dt As DataTable = db.GetDataTable(lookupCmd)
             If dt.Rows.Count > 0 Then
                 ' The user is already assigned to the role. Nothing to do.
                 Return
@@ -134,13 +134,13 @@ Friend Class RoleQuerier
     End Sub
 
 
-    Public Sub RemoveUserFromRole(userId As Integer, RoleId As Integer)
+    Public Sub RemoveUserFromRole(userId As Integer, roleId As Integer)
         ' Only links with PodeApagar = 1 are removed. Other links stay in place and no error is
         ' raised.
         Dim sql As String = "delete UtilizadorNoPerfil where PodeApagar = 1 and FK_Utilizador = @p0 and FK_PerfilDaAplicacao = @p1"
         Using cmd As New SqlCommand(sql)
             cmd.Parameters.Add(New SqlParameter("@p0", SqlDbType.Int)).Value = userId
-            cmd.Parameters.Add(New SqlParameter("@p1", SqlDbType.Int)).Value = RoleId
+            cmd.Parameters.Add(New SqlParameter("@p1", SqlDbType.Int)).Value = roleId
             db.Execute(cmd)
         End Using
     End Sub
