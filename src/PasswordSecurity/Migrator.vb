@@ -34,12 +34,12 @@ Friend Class Migrator
             Using algorithm = New RijndaelManaged()
                 Using decryptor = algorithm.CreateDecryptor(secureKey.GetBytes(32), secureKey.GetBytes(16))
                     Using ms = New MemoryStream(bytes)
-                        Using dsq As New CryptoStream(ms, decryptor, CryptoStreamMode.Read)
+                        Using cs As New CryptoStream(ms, decryptor, CryptoStreamMode.Read)
                             Dim outputBytes(bytes.Length) As Byte
-                            Dim Result As Integer = dsq.Read(outputBytes, 0, outputBytes.Length)
+                            Dim Result As Integer = cs.Read(outputBytes, 0, outputBytes.Length)
 
                             ms.Close()
-                            dsq.Close()
+                            cs.Close()
 
                             Return Encoding.Unicode.GetString(outputBytes, 0, Result)
                         End Using
