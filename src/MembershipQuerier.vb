@@ -26,10 +26,10 @@ update Utilizador
 set SaltedHash = @p0, DataAlteracaoPassword = getdate() 
 where Login = @p1 and EscolaSede = @p2"
         ' Only the output of CreateHash is stored; newPassword itself is never written.
-        Dim p As String = CreateHash(newPassword)
+        Dim saltedHash As String = CreateHash(newPassword)
 
         Using cmd As New SqlCommand(sql)
-            cmd.Parameters.Add(New SqlParameter("@p0", SqlDbType.VarChar)).Value = p
+            cmd.Parameters.Add(New SqlParameter("@p0", SqlDbType.VarChar)).Value = saltedHash
             cmd.Parameters.Add(New SqlParameter("@p1", SqlDbType.VarChar)).Value = user
             cmd.Parameters.Add(New SqlParameter("@p2", SqlDbType.Int)).Value = schoolID
             db.Execute(cmd)
@@ -345,12 +345,12 @@ where EscolaSede = @p0"
             command.Parameters.Add(New SqlParameter("@p1", SqlDbType.Int)).Value = appID
             Dim dataTable As DataTable = db.GetDataTable(command)
             For Each row As DataRow In dataTable.Rows
-                Dim user As Integer = db.Pull(Of Integer)(row, "PK_Utilizador")
+                Dim userId As Integer = db.Pull(Of Integer)(row, "PK_Utilizador")
                 Dim role As String = db.Pull(row, "Nome")
-                If data.ContainsKey(user) Then
-                    data(user).Add(role)
+                If data.ContainsKey(userId) Then
+                    data(userId).Add(role)
                 Else
-                    data(user) = {role}.ToList()
+                    data(userId) = {role}.ToList()
                 End If
             Next
             Return data
