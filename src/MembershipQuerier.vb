@@ -79,8 +79,8 @@ where Login = @p1 and EscolaSede = @p2"
             If dt.Rows.Count = 0 Then
                 Return False
             End If
-            Dim s As String = db.Pull(dt, "SaltedHash", "")
-            Return VerifyPassword(password, s)
+            Dim saltedHash As String = db.Pull(dt, "SaltedHash", "")
+            Return VerifyPassword(password, saltedHash)
         End Using
     End Function
 

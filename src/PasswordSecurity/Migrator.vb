@@ -36,12 +36,12 @@ Friend Class Migrator
                     Using ms = New MemoryStream(bytes)
                         Using cs As New CryptoStream(ms, decryptor, CryptoStreamMode.Read)
                             Dim outputBytes(bytes.Length) As Byte
-                            Dim Result As Integer = cs.Read(outputBytes, 0, outputBytes.Length)
+                            Dim bytesRead As Integer = cs.Read(outputBytes, 0, outputBytes.Length)
 
                             ms.Close()
                             cs.Close()
 
-                            Return Encoding.Unicode.GetString(outputBytes, 0, Result)
+                            Return Encoding.Unicode.GetString(outputBytes, 0, bytesRead)
                         End Using
                     End Using
                 End Using
